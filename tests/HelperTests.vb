@@ -1,0 +1,112 @@
+' Fireplace_Ext.exe run from a temp install folder with tiny WAV files. ALSA's file PCM, set up in
+' asound.conf, records what SoundPlayer plays to out.raw; each a_XX holds the sample value XX * 100.
+Public Class HelperTests
+    Private root As String
+
+    <SetUp> Public Sub NewLayout()
+        ResetSettings()
+        root = NewRoot()
+        CopyBuilt(root, "Fireplace_Ext.exe")
+        For Each number In {2, 3, 20, 30, 31, 34}
+            WriteWav(InInst(root, "a_" & number.ToString("00")), number * 100)
+        Next
+        File.WriteAllText(Path.Combine(root, "asound.conf"),
+            "pcm.!default { type file; slave.pcm ""null""; file """ & Played() & """; format raw }" & vbLf &
+            "pcm.null { type null }" & vbLf)
+    End Sub
+
+    <TearDown> Public Sub RemoveLayout()
+        Directory.Delete(root, True)
+    End Sub
+
+    ' Half a second of 16-bit mono samples at 8000 Hz, all of one value.
+    Private Shared Sub WriteWav(file As String, sample As Short)
+        Using w As New BinaryWriter(IO.File.Create(file))
+            w.Write("RIFF".ToCharArray()) : w.Write(36 + 8000) : w.Write("WAVEfmt ".ToCharArray())
+            w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(1)) : w.Write(8000) : w.Write(16000)
+            w.Write(CShort(2)) : w.Write(CShort(16)) : w.Write("data".ToCharArray()) : w.Write(8000)
+            For i = 1 To 4000
+                w.Write(sample)
+            Next
+        End Using
+    End Sub
+
+    Private Function Played() As String
+        Return Path.Combine(root, "out.raw")
+    End Function
+
+    Private Function PlayedBytes() As Long
+        Return If(File.Exists(Played()), New FileInfo(Played()).Length, 0)
+    End Function
+
+    ' The distinct sample values that were played, so each value names one file.
+    Private Function PlayedFiles() As Integer()
+        Dim bytes = File.ReadAllBytes(Played())
+        Dim values As New SortedSet(Of Integer)
+        For i = 0 To bytes.Length - 2 Step 2
+            values.Add(BitConverter.ToInt16(bytes, i) \ 100)
+        Next
+        Return values.ToArray()
+    End Function
+
+    Private Function StartHelper(switch As String) As Process
+        Return Start(root, "Fireplace_Ext.exe", switch, Path.Combine(root, "inst"))
+    End Function
+
+    ' ALSA's file PCM writes out.raw in whole buffers and at close, so the helper is given some
+    ' seconds to play, then Quit_ext is set and it must end well before its own wait is over.
+    Private Sub PlayThenQuit(p As Process, seconds As Integer)
+        Try
+            Assert.That(p.WaitForExit(seconds * 1000), [Is].False, "ended before Quit_ext")
+            SaveSetting(Section, "Temporary", "Quit_ext", "1")
+            Assert.That(p.WaitForExit(8000), "Quit_ext did not end it")
+        Finally
+            Kill(p)
+        End Try
+    End Sub
+
+    <TestCase("/thunderst", 20)>
+    <TestCase("/drink0", 31)>
+    Public Sub EventSwitchPlaysItsFileUntilQuitExt(switch As String, file As Integer)
+        SaveSetting(Section, "Temporary", "Quit_ext", "0")
+        PlayThenQuit(StartHelper(switch), 3)
+        Assert.That(PlayedFiles(), [Is].EqualTo({file}))
+    End Sub
+
+    <Test> Public Sub DrinkWithQuitDrinkPlaysNothingAndEnds()
+        SaveSetting(Section, "Temporary", "Quit_drink", "1")
+        Dim p = StartHelper("/drink")
+        Try
+            Assert.That(p.WaitForExit(8000), "did not end at once")
+        Finally
+            Kill(p)
+        End Try
+        Assert.That(PlayedBytes(), [Is].EqualTo(0))
+    End Sub
+
+    <Test> Public Sub WeathergenPlaysWeatherSoundAndClearsChangedFlag()
+        SaveSetting(Section, "Settings", "Weather", "3")
+        SaveSetting(Section, "Temporary", "Weather_changed", "1")
+        Dim p = StartHelper("/weathergen")
+        PlayThenQuit(p, 3)
+        Assert.That(GetSetting(Section, "Temporary", "Weather_changed", "cleared"), [Is].EqualTo("cleared"))
+        Assert.That(PlayedFiles(), [Is].EqualTo({3}))
+    End Sub
+
+    <Test> Public Sub HeliPlaysWhenWeatherIsAboveZeroUntilQuitExt()
+        SaveSetting(Section, "Settings", "Weather", "1")
+        PlayThenQuit(StartHelper("/heli"), 3)
+        Assert.That(PlayedFiles(), [Is].EqualTo({30}))
+    End Sub
+
+    <Test> Public Sub HeliWithWeatherZeroPlaysNothingAndEnds()
+        SaveSetting(Section, "Settings", "Weather", "0")
+        Dim p = StartHelper("/heli")
+        Try
+            Assert.That(p.WaitForExit(8000), "did not end at once")
+        Finally
+            Kill(p)
+        End Try
+        Assert.That(PlayedBytes(), [Is].EqualTo(0))
+    End Sub
+End Class

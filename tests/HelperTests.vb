@@ -10,25 +10,31 @@ Public Class HelperTests
         For Each number In {2, 3, 20, 30, 31, 34}
             WriteWav(InInst(root, "a_" & number.ToString("00")), number * 100)
         Next
-        File.WriteAllText(Path.Combine(root, "asound.conf"),
-            "pcm.!default { type file; slave.pcm ""null""; file """ & Played() & """; format raw }" & vbLf &
-            "pcm.null { type null }" & vbLf)
+        RecordTo(Played())
     End Sub
 
     <TearDown> Public Sub RemoveLayout()
         Directory.Delete(root, True)
     End Sub
 
-    ' Half a second of 16-bit mono samples at 8000 Hz, all of one value.
+    ' One second of 16-bit mono samples at 8000 Hz, all of one value.
     Private Shared Sub WriteWav(file As String, sample As Short)
         Using w As New BinaryWriter(IO.File.Create(file))
-            w.Write("RIFF".ToCharArray()) : w.Write(36 + 8000) : w.Write("WAVEfmt ".ToCharArray())
+            w.Write("RIFF".ToCharArray()) : w.Write(36 + 16000) : w.Write("WAVEfmt ".ToCharArray())
             w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(1)) : w.Write(8000) : w.Write(16000)
-            w.Write(CShort(2)) : w.Write(CShort(16)) : w.Write("data".ToCharArray()) : w.Write(8000)
-            For i = 1 To 4000
+            w.Write(CShort(2)) : w.Write(CShort(16)) : w.Write("data".ToCharArray()) : w.Write(16000)
+            For i = 1 To 8000
                 w.Write(sample)
             Next
         End Using
+    End Sub
+
+    ' ALSA's file PCM, in the install's asound.conf, writes what is played to target: the part
+    ' beyond its half-second buffer while playing, the rest when the device closes.
+    Private Sub RecordTo(target As String)
+        File.WriteAllText(Path.Combine(root, "asound.conf"),
+            "pcm.!default { type file; slave.pcm ""null""; file """ & target & """; format raw }" & vbLf &
+            "pcm.null { type null }" & vbLf)
     End Sub
 
     Private Function Played() As String
@@ -53,8 +59,8 @@ Public Class HelperTests
         Return Start(root, "Fireplace_Ext.exe", switch, Path.Combine(root, "inst"))
     End Function
 
-    ' ALSA's file PCM writes out.raw in whole buffers and at close, so the helper is given some
-    ' seconds to play, then Quit_ext is set and it must end well before its own wait is over.
+    ' The helper is given some seconds to play, then Quit_ext is set and it must end well before
+    ' its own wait is over.
     Private Sub PlayThenQuit(p As Process, seconds As Integer)
         Try
             Assert.That(p.WaitForExit(seconds * 1000), [Is].False, "ended before Quit_ext")
@@ -63,6 +69,16 @@ Public Class HelperTests
         Finally
             Kill(p)
         End Try
+    End Sub
+
+    Private Sub EndsAtOnceWithoutSound(switch As String)
+        Dim p = StartHelper(switch)
+        Try
+            Assert.That(p.WaitForExit(8000), "did not end at once")
+        Finally
+            Kill(p)
+        End Try
+        Assert.That(PlayedBytes(), [Is].EqualTo(0))
     End Sub
 
     <TestCase("/thunderst", 20)>
@@ -75,20 +91,16 @@ Public Class HelperTests
 
     <Test> Public Sub DrinkWithQuitDrinkPlaysNothingAndEnds()
         SaveSetting(Section, "Temporary", "Quit_drink", "1")
-        Dim p = StartHelper("/drink")
-        Try
-            Assert.That(p.WaitForExit(8000), "did not end at once")
-        Finally
-            Kill(p)
-        End Try
-        Assert.That(PlayedBytes(), [Is].EqualTo(0))
+        EndsAtOnceWithoutSound("/drink")
     End Sub
 
     <Test> Public Sub WeathergenPlaysWeatherSoundAndClearsChangedFlag()
         SaveSetting(Section, "Settings", "Weather", "3")
         SaveSetting(Section, "Temporary", "Weather_changed", "1")
-        Dim p = StartHelper("/weathergen")
-        PlayThenQuit(p, 3)
+        ' PlayLooping repeats a_03 as fast as the null device takes it, so a pipe keeps its first
+        ' two seconds, long before the helper ends, and drops the rest.
+        RecordTo("|head -c 32000 > '" & Played() & "'; cat > /dev/null")
+        PlayThenQuit(StartHelper("/weathergen"), 3)
         Assert.That(GetSetting(Section, "Temporary", "Weather_changed", "cleared"), [Is].EqualTo("cleared"))
         Assert.That(PlayedFiles(), [Is].EqualTo({3}))
     End Sub
@@ -101,12 +113,6 @@ Public Class HelperTests
 
     <Test> Public Sub HeliWithWeatherZeroPlaysNothingAndEnds()
         SaveSetting(Section, "Settings", "Weather", "0")
-        Dim p = StartHelper("/heli")
-        Try
-            Assert.That(p.WaitForExit(8000), "did not end at once")
-        Finally
-            Kill(p)
-        End Try
-        Assert.That(PlayedBytes(), [Is].EqualTo(0))
+        EndsAtOnceWithoutSound("/heli")
     End Sub
 End Class

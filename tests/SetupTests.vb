@@ -13,13 +13,12 @@ Public Class SetupTests
         Directory.Delete(root, True)
     End Sub
 
-    Private Function RunSetup() As Process
+    Private Sub RunSetup()
         Dim p = Start(root, "Setup.exe", "", root)
         Dim ended = p.WaitForExit(60000)
         Kill(p)
         Assert.That(ended, "Setup.exe did not exit")
-        Return p
-    End Function
+    End Sub
 
     Private ReadOnly Property WindowsCopy As String
         Get

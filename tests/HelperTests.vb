@@ -62,22 +62,13 @@ Public Class HelperTests
     ' The helper is given some seconds to play, then Quit_ext is set and it must end well before
     ' its own wait is over.
     Private Sub PlayThenQuit(p As Process, seconds As Integer)
-        Try
-            Assert.That(p.WaitForExit(seconds * 1000), [Is].False, "ended before Quit_ext")
-            SaveSetting(Section, "Temporary", "Quit_ext", "1")
-            Assert.That(p.WaitForExit(8000), "Quit_ext did not end it")
-        Finally
-            Kill(p)
-        End Try
+        Assert.That(p.WaitForExit(seconds * 1000), [Is].False, "ended before Quit_ext")
+        SaveSetting(Section, "Temporary", "Quit_ext", "1")
+        Assert.That(EndedWithin(p, 8), "Quit_ext did not end it")
     End Sub
 
     Private Sub EndsAtOnceWithoutSound(switch As String)
-        Dim p = StartHelper(switch)
-        Try
-            Assert.That(p.WaitForExit(8000), "did not end at once")
-        Finally
-            Kill(p)
-        End Try
+        Assert.That(EndedWithin(StartHelper(switch), 8), "did not end at once")
         Assert.That(PlayedBytes(), [Is].EqualTo(0))
     End Sub
 

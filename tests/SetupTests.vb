@@ -14,10 +14,7 @@ Public Class SetupTests
     End Sub
 
     Private Sub RunSetup()
-        Dim p = Start(root, "Setup.exe", "", root)
-        Dim ended = p.WaitForExit(60000)
-        Kill(p)
-        Assert.That(ended, "Setup.exe did not exit")
+        Assert.That(EndedWithin(Start(root, "Setup.exe", "", root), 60), "Setup.exe did not exit")
     End Sub
 
     Private ReadOnly Property WindowsCopy As String

@@ -44,6 +44,13 @@ Public Module TestLayout
         If Not p.HasExited Then p.Kill()
     End Sub
 
+    ' Whether p ended within the given seconds; it is killed either way.
+    Public Function EndedWithin(p As Process, seconds As Integer) As Boolean
+        Dim ended = p.WaitForExit(seconds * 1000)
+        Kill(p)
+        Return ended
+    End Function
+
     Public Function WaitFor(condition As Func(Of Boolean), seconds As Integer) As Boolean
         Dim watch = Stopwatch.StartNew()
         Do

@@ -70,7 +70,7 @@ Public Class SetupTests
             File.WriteAllText(InInst(root, name), name)
         Next
         File.WriteAllText(InInst(root, "_uninstall"), "")
-        Dim shortcut = Path.Combine(root, "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Lonesome Fireplace.lnk")
+        Dim shortcut = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) & "\AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Lonesome Fireplace.lnk"
         File.WriteAllText(shortcut, "")
         File.WriteAllText(WindowsCopy, "")
         SaveSetting(Section, "Boot", "Language", "EN")
@@ -85,7 +85,7 @@ Public Class SetupTests
         Assert.That(File.Exists(InInst(root, "_uninstall")), "the marker is left to the batch")
         Assert.That(GetSetting(Section, "Boot", "Language", "gone"), [Is].EqualTo("gone"))
 
-        Dim dir = "C:\ProgramData\SELRINO Communications\Lonesome Fireplace\"
+        Dim dir = Path.Combine(root, "inst") & "\"
         Dim batch = Path.Combine(root, "tmp") & "\~lf_uninst.bat"
         Assert.That(File.ReadAllLines(batch), [Is].EqualTo({
             "@echo off", "color 6E", "cls", "echo Bitte warten Sie/ Please wait...", "timeout /t 6 /nobreak >nul",

@@ -26,16 +26,9 @@ On Error Resume Next
         ' folder takes this path.
         If System.IO.File.Exists(My.Application.Info.DirectoryPath & "\_uninstall") Then
 
-            Dim i As Integer, Z As String
+            Dim Z As String
 
-            Z = ""
-
-            For i = Len(My.Computer.FileSystem.SpecialDirectories.MyDocuments) To 1 Step -1
-                If Strings.Right(Strings.Left(My.Computer.FileSystem.SpecialDirectories.MyDocuments, i), 1) = "\" Then
-                    Z = Strings.Left(My.Computer.FileSystem.SpecialDirectories.MyDocuments, i)
-                    Exit For
-                End If
-            Next
+            Z = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) & "\"
 
             ' Resetting attributes to normal first clears read-only, hidden or system flags that
             ' would otherwise make the matching delete below fail.
@@ -127,23 +120,23 @@ On Error Resume Next
             SetAttr("C:\Windows\Lonesome Fireplace.scr", vbNormal)
             My.Computer.FileSystem.DeleteFile("C:\Windows\Lonesome Fireplace.scr")
 
-            ' The script waits 6 seconds, deletes three files from a fixed ProgramData folder,
-            ' waits 4 more seconds, then removes that folder and its parent; rd only succeeds on
-            ' empty folders.
+            ' The script waits 6 seconds, deletes three files from the install folder, waits 4
+            ' more seconds, then removes that folder and the ProgramData vendor folder; rd only
+            ' succeeds on empty folders.
             FileOpen(1, My.Computer.FileSystem.SpecialDirectories.Temp & "\~lf_uninst.bat", OpenMode.Output)
             PrintLine(1, "@echo off")
             PrintLine(1, "color 6E")
             PrintLine(1, "cls")
             PrintLine(1, "echo Bitte warten Sie/ Please wait...")
             PrintLine(1, "timeout /t 6 /nobreak >nul")
-            PrintLine(1, "@del ""C:\ProgramData\SELRINO Communications\Lonesome Fireplace\Setup.exe""")
-            PrintLine(1, "@del ""C:\ProgramData\SELRINO Communications\Lonesome Fireplace\Setup.exe.manifest""")
-            PrintLine(1, "@del ""C:\ProgramData\SELRINO Communications\Lonesome Fireplace\_uninstall""")
+            PrintLine(1, "@del """ & My.Application.Info.DirectoryPath & "\Setup.exe""")
+            PrintLine(1, "@del """ & My.Application.Info.DirectoryPath & "\Setup.exe.manifest""")
+            PrintLine(1, "@del """ & My.Application.Info.DirectoryPath & "\_uninstall""")
             PrintLine(1, "cls")
             PrintLine(1, "echo Die Deinstallation wird abgeschlossen/ The uninstallation is being completed...")
             PrintLine(1, "echo.")
             PrintLine(1, "timeout /t 4 /nobreak >nul")
-            PrintLine(1, "@rd ""C:\ProgramData\SELRINO Communications\Lonesome Fireplace\""")
+            PrintLine(1, "@rd """ & My.Application.Info.DirectoryPath & "\""")
             PrintLine(1, "@rd ""C:\ProgramData\SELRINO Communications\""")
             PrintLine(1, "cls")
             FileClose(1)

@@ -269,9 +269,9 @@ Module Module1
                             ' 30 in a row, the taskbar is restored and the helper ends.
                             tmr2 = tmr2 + 1
                             If tmr2 > 30 Then
-                                ' &H40 is SWP_SHOWWINDOW, so the taskbar window is shown again
-                                ' before exiting.
-                                SetWindowPos(FindWindow("SHELL_TRAYWND", ""), 0, 0, 0, 0, 0, &H40)
+                                ' &H43 is SWP_SHOWWINDOW with SWP_NOSIZE and SWP_NOMOVE, so the
+                                ' taskbar window is shown again, unmoved and unresized, before exiting.
+                                SetWindowPos(FindWindow("SHELL_TRAYWND", ""), 0, 0, 0, 0, 0, &H43)
                                 GoTo 35
                             End If
                         End If
@@ -286,7 +286,7 @@ Module Module1
             ' An empty array from GetProcessesByName means no "kaminfeuerx" process is running.
             If Process.GetProcessesByName("kaminfeuerx").GetUpperBound(0) < 0 Then
 22:             If haltCnt = 1 Then
-                    SetWindowPos(FindWindow("SHELL_TRAYWND", ""), 0, 0, 0, 0, 0, &H40)
+                    SetWindowPos(FindWindow("SHELL_TRAYWND", ""), 0, 0, 0, 0, 0, &H43)
                     GoTo 35
                 End If
                 haltCnt = 1

@@ -85,7 +85,7 @@ Public Class SetupTests
         Assert.That(File.Exists(InInst(root, "_uninstall")), "the marker is left to the batch")
         Assert.That(GetSetting(Section, "Boot", "Language", "gone"), [Is].EqualTo("gone"))
 
-        Dim dir = Path.Combine(root, "inst") & "\"
+        Dim dir = InInst(root, "")
         Dim batch = Path.Combine(root, "tmp") & "\~lf_uninst.bat"
         Assert.That(File.ReadAllLines(batch), [Is].EqualTo({
             "@echo off", "color 6E", "cls", "echo Bitte warten Sie/ Please wait...", "timeout /t 6 /nobreak >nul",

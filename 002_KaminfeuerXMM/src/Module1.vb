@@ -270,7 +270,8 @@ Module Module1
                             tmr2 = tmr2 + 1
                             If tmr2 > 30 Then
                                 ' &H43 is SWP_SHOWWINDOW with SWP_NOSIZE and SWP_NOMOVE, so the
-                                ' taskbar window is shown again, unmoved and unresized, before exiting.
+                                ' taskbar window is shown again, unmoved and unresized, before
+                                ' exiting.
                                 SetWindowPos(FindWindow("SHELL_TRAYWND", ""), 0, 0, 0, 0, 0, &H43)
                                 GoTo 35
                             End If

@@ -26,21 +26,21 @@ Module Module1
         ' Switches are compared in lower case, so "/THUNDER" works as well.
         If LCase(Command) = "/thunder" Or LCase(Command) = "/thunderst" Then
             Randomize(Now.Millisecond)
-            Dim thunder1 As Double, thunder2 As String
-            thunder2 = ""
+            Dim soundIndex As Double, soundFile As String
+            soundFile = ""
             ' Fix(Rnd() * 3.99) yields 0 to 3, one value per file. /thunderst always takes a_20.
-            thunder1 = Fix(Rnd() * 3.99)
-            If LCase(Command) = "/thunderst" Then thunder1 = 0
-            If thunder1 = 0 Then thunder2 = "a_20"
-            If thunder1 = 1 Then thunder2 = "a_21"
-            If thunder1 = 2 Then thunder2 = "a_22"
-            If thunder1 = 3 Then thunder2 = "a_23"
+            soundIndex = Fix(Rnd() * 3.99)
+            If LCase(Command) = "/thunderst" Then soundIndex = 0
+            If soundIndex = 0 Then soundFile = "a_20"
+            If soundIndex = 1 Then soundFile = "a_21"
+            If soundIndex = 2 Then soundFile = "a_22"
+            If soundIndex = 3 Then soundFile = "a_23"
             Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
             ' Play returns at once, so the wait below keeps the process running while the file
             ' plays.
-            soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\" & thunder2)
+            soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\" & soundFile)
             soundPlay1.Load()
-            soundplay1.Play()
+            soundPlay1.Play()
             Dim tmr1 As Integer
             tmr1 = Now.Second
 20:         Select Case tmr1
@@ -63,16 +63,16 @@ Module Module1
         End If
         If LCase(Command) = "/windshear" Then
             Randomize(Now.Millisecond)
-            Dim thunder1 As Double, thunder2 As String
-            thunder2 = ""
+            Dim soundIndex As Double, soundFile As String
+            soundFile = ""
             ' Fix(Rnd() * 2.5) yields 2 only for Rnd() of 0.8 or more. So a_26 plays about one
             ' time in five, and a_24 and a_25 about two in five each.
-            thunder1 = Fix(Rnd() * 2.5)
-            If thunder1 = 0 Then thunder2 = "a_24"
-            If thunder1 = 1 Then thunder2 = "a_25"
-            If thunder1 = 2 Then thunder2 = "a_26"
+            soundIndex = Fix(Rnd() * 2.5)
+            If soundIndex = 0 Then soundFile = "a_24"
+            If soundIndex = 1 Then soundFile = "a_25"
+            If soundIndex = 2 Then soundFile = "a_26"
             Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
-            soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\" & thunder2)
+            soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\" & soundFile)
             soundPlay1.Load()
             soundPlay1.Play()
             Dim tmr1, i2 As Integer
@@ -260,8 +260,8 @@ Module Module1
                         ' The main program's heartbeat is hour and minute joined with no
                         ' separator, so 9:05 gives "95". Once it matches, minutes1 holds the
                         ' minute and checking pauses until the minute changes.
-                        Dim tmp = GetSetting("SELRINO Fireplace Application", "Temporary", "ExecTimeStamp", "")
-                        If tmp = Now.Hour.ToString & "" & Now.Minute.ToString Then
+                        Dim heartbeat = GetSetting("SELRINO Fireplace Application", "Temporary", "ExecTimeStamp", "")
+                        If heartbeat = Now.Hour.ToString & "" & Now.Minute.ToString Then
                             tmr2 = 0
                             minutes1 = Now.Minute
                         Else

@@ -35,7 +35,7 @@ Module Module1
             If soundIndex = 1 Then soundFile = "a_21"
             If soundIndex = 2 Then soundFile = "a_22"
             If soundIndex = 3 Then soundFile = "a_23"
-            Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
+            Dim soundPlay1 As System.Media.SoundPlayer
             ' Play returns at once, so the wait below keeps the process running while the file
             ' plays.
             soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\" & soundFile)
@@ -71,7 +71,7 @@ Module Module1
             If soundIndex = 0 Then soundFile = "a_24"
             If soundIndex = 1 Then soundFile = "a_25"
             If soundIndex = 2 Then soundFile = "a_26"
-            Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
+            Dim soundPlay1 As System.Media.SoundPlayer
             soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\" & soundFile)
             soundPlay1.Load()
             soundPlay1.Play()
@@ -94,7 +94,7 @@ Module Module1
 41:
         End If
         If LCase(Command) = "/panel" Then
-            Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
+            Dim soundPlay1 As System.Media.SoundPlayer
             soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\a_11")
             soundPlay1.Load()
             soundPlay1.Play()
@@ -122,7 +122,7 @@ Module Module1
                 GoTo 35
             End If
             Randomize(Now.Millisecond)
-            Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
+            Dim soundPlay1 As System.Media.SoundPlayer
             If LCase(Command) = "/drink0" Then
                 soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\a_31")
             ElseIf Rnd() * 10 < 4.5 Then
@@ -154,7 +154,7 @@ Module Module1
 43:
         End If
         If LCase(Command) = "/intro" Then
-            Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
+            Dim soundPlay1 As System.Media.SoundPlayer
             soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\a_32")
             soundPlay1.Load()
             soundPlay1.Play()
@@ -178,7 +178,7 @@ Module Module1
 44:
         End If
         If LCase(Command) = "/menu" Then
-            Dim soundPlay1 As System.Media.SoundPlayer = New System.Media.SoundPlayer()
+            Dim soundPlay1 As System.Media.SoundPlayer
             soundPlay1 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\a_12")
             soundPlay1.Load()
             soundPlay1.Play()
@@ -201,7 +201,7 @@ Module Module1
 45:
         End If
         Dim soundPlay2, fire1, fire2 As System.Media.SoundPlayer
-        Dim minutes1, seconds1, tmr2, tmr0 As Integer
+        Dim minutes1, seconds1, tmr2 As Integer
         If LCase(Command) = "/weathergen" Then
             ' haltTmr counts seconds since 2018-01-01 UTC. Setting it here puts the first process
             ' check about 766 seconds after start.
@@ -210,7 +210,6 @@ Module Module1
             minutes1 = -99
             seconds1 = 0
             tmr2 = 0
-            tmr0 = -99
         Else
             ' Every other switch, and each finished sound, falls through here and on to the exit.
             GoTo 36
@@ -222,7 +221,6 @@ Module Module1
         ' SoundPlayer sound at a time, so this ends any loop left from an earlier setting.
         If GetSetting("SELRINO Fireplace Application", "Settings", "Weather", 1) < 2 Or
                GetSetting("SELRINO Fireplace Application", "Settings", "Weather", 1) = 5 Or
-               GetSetting("SELRINO Fireplace Application", "Settings", "Weather", 1) < 2 Or
                GetSetting("SELRINO Fireplace Application", "Settings", "Weather", 1) = 6 Then
             soundPlay2 = New System.Media.SoundPlayer(My.Application.Info.DirectoryPath & "\a_02")
             soundPlay2.Load()
@@ -261,7 +259,7 @@ Module Module1
                         ' separator, so 9:05 gives "95". Once it matches, minutes1 holds the
                         ' minute and checking pauses until the minute changes.
                         Dim heartbeat = GetSetting("SELRINO Fireplace Application", "Temporary", "ExecTimeStamp", "")
-                        If heartbeat = Now.Hour.ToString & "" & Now.Minute.ToString Then
+                        If heartbeat = Now.Hour.ToString & Now.Minute.ToString Then
                             tmr2 = 0
                             minutes1 = Now.Minute
                         Else

@@ -26,15 +26,15 @@ On Error Resume Next
         ' folder takes this path.
         If System.IO.File.Exists(My.Application.Info.DirectoryPath & "\_uninstall") Then
 
-            Dim Z As String
+            Dim profileFolder As String
 
-            Z = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) & "\"
+            profileFolder = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) & "\"
 
             ' Resetting attributes to normal first clears read-only, hidden or system flags that
             ' would otherwise make the matching delete below fail.
-            SetAttr(Z & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Lonesome Fireplace.lnk", vbNormal)
-            SetAttr(Z & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Deinstallieren - Lonesome Fireplace.lnk", vbNormal)
-            SetAttr(Z & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Uninstall Lonesome Fireplace.lnk", vbNormal)
+            SetAttr(profileFolder & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Lonesome Fireplace.lnk", vbNormal)
+            SetAttr(profileFolder & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Deinstallieren - Lonesome Fireplace.lnk", vbNormal)
+            SetAttr(profileFolder & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Uninstall Lonesome Fireplace.lnk", vbNormal)
             SetAttr(My.Computer.FileSystem.SpecialDirectories.Desktop & "\Lonesome Fireplace.lnk", vbNormal)
 
             SetAttr(My.Application.Info.DirectoryPath & "\a_00", vbNormal)
@@ -71,9 +71,9 @@ On Error Resume Next
             ' deleted later by the batch script.
             SetAttr(My.Application.Info.DirectoryPath & "\_uninstall", vbNormal)
 
-            System.IO.File.Delete(Z & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Lonesome Fireplace.lnk")
-            System.IO.File.Delete(Z & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Deinstallieren - Lonesome Fireplace.lnk")
-            System.IO.File.Delete(Z & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Uninstall Lonesome Fireplace.lnk")
+            System.IO.File.Delete(profileFolder & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Lonesome Fireplace.lnk")
+            System.IO.File.Delete(profileFolder & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Deinstallieren - Lonesome Fireplace.lnk")
+            System.IO.File.Delete(profileFolder & "AppData\Roaming\Microsoft\Windows\Start Menu\Programs\Lonesome Fireplace\Uninstall Lonesome Fireplace.lnk")
             System.IO.File.Delete(My.Computer.FileSystem.SpecialDirectories.Desktop & "\Lonesome Fireplace.lnk")
             System.IO.File.Delete(My.Application.Info.DirectoryPath & "\a_00")
             System.IO.File.Delete(My.Application.Info.DirectoryPath & "\a_01")
